@@ -1,4 +1,4 @@
-<%@ Page Language="VB" EnableSessionState="True" AutoEventWireup="false" CodeFile="~/LabResult/SampleCollectionInterface.aspx.vb" Inherits="LabResult_SampleCollectionInterface" %>
+<%@ Page Language="VB" EnableSessionState="True" AutoEventWireup="false" CodeBehind="SampleCollectionInterface.aspx.vb" Inherits="LabResult_SampleCollectionInterface" %>
 
 <!DOCTYPE html PUBLIC "-//W3C//DTD XHTML 1.0 Transitional//EN" "http://www.w3.org/TR/xhtml1/DTD/xhtml1-transitional.dtd">
 <html xmlns="http://www.w3.org/1999/xhtml">
@@ -13,6 +13,8 @@
         var from = '<%=Request("from") %>';
     </script>
     <script src="../Scripts/json2.min.js"></script>
+    <script src="../node_modules/jquery/dist/jquery.min.js" type="text/javascript"></script>
+    <script src="../node_modules/jquery-ui/dist/jquery-ui.min.js" type="text/javascript"></script>
     <script src="js/SampleCollectionInterface.js" type="text/javascript"></script>
     <script type="text/javascript">
         var WorkListRequired = "<%=WorkListRequired%>";
