@@ -895,7 +895,7 @@ Partial Class LabResult_SampleCollectionInterface
                     ExpDelTime = ExpDelTime.AddMinutes(newdateint)
                 End If
                 If dtholiday.Rows.Count > 0 And (CurrentDay <> DayOfWeek.Sunday) Then
-                    holidayDateCount = dtholiday.Select("hod_date IN('" & ExpDelTime & "')").Count
+                    holidayDateCount = dtholiday.Select("hod_date IN('" & _genFun.GetDateString(ExpDelTime, "dd/MM/yyyy") & "')").Count
                     holidayCount = holidayCount + holidayDateCount
                     newdateint = holidayCount * 24 * 60
                     ExpDelTime = ExpDelTime.AddMinutes(newdateint)
