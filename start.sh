@@ -12,6 +12,7 @@ rm -f "$site/App_Data/lab.db"
 cat "$site/App_Data/schema.sql" "$site/App_Data/seed.sql" | sqlite3 "$site/App_Data/lab.db"
 run=$(mktemp -d)
 mkdir -p "$run/temp"
+chmod 755 "$run"  # nginx's workers write request bodies under it
 cat > "$run/nginx.conf" <<CONF
 daemon off;
 pid $run/nginx.pid;

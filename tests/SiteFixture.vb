@@ -119,14 +119,15 @@ Public Class Browser
     ''' <summary>The fields a browser would post from the page's form.</summary>
     Public Shared Function FormOf(ByVal html As String) As Dictionary(Of String, String)
         Dim form As New Dictionary(Of String, String)
-        For Each tag As Match In Regex.Matches(html, "<(input|textarea|select)\b([^>]*)>(.*?</(textarea|select)>)?", RegexOptions.Singleline)
-            Dim attributes = Regex.Matches(tag.Groups(2).Value, "([\w-]+)=""([^""]*)""").Cast(Of Match)().ToDictionary(Function(m) m.Groups(1).Value.ToLower(), Function(m) HttpUtility.HtmlDecode(m.Groups(2).Value))
+        For Each tag As Match In Regex.Matches(html, "<(input)\b([^>]*)>|<(textarea|select)\b([^>]*)>(.*?)</\3>", RegexOptions.Singleline)
+            Dim element = tag.Groups(1).Value & tag.Groups(3).Value
+            Dim attributes = Regex.Matches(tag.Groups(2).Value & tag.Groups(4).Value, "([\w-]+)=""([^""]*)""").Cast(Of Match)().ToDictionary(Function(m) m.Groups(1).Value.ToLower(), Function(m) HttpUtility.HtmlDecode(m.Groups(2).Value))
             If Not attributes.ContainsKey("name") OrElse attributes.ContainsKey("disabled") Then Continue For
             Dim type = If(attributes.ContainsKey("type"), attributes("type"), "")
-            If tag.Groups(1).Value = "textarea" Then
-                form(attributes("name")) = HttpUtility.HtmlDecode(Regex.Replace(tag.Groups(3).Value, "</textarea>$", ""))
-            ElseIf tag.Groups(1).Value = "select" Then
-                Dim options = Regex.Matches(tag.Groups(3).Value, "<option[^>]*value=""([^""]*)""")
+            If element = "textarea" Then
+                form(attributes("name")) = HttpUtility.HtmlDecode(tag.Groups(5).Value)
+            ElseIf element = "select" Then
+                Dim options = Regex.Matches(tag.Groups(5).Value, "<option[^>]*value=""([^""]*)""")
                 If options.Count > 0 Then form(attributes("name")) = options(0).Groups(1).Value
             ElseIf type = "checkbox" Then
                 If attributes.ContainsKey("checked") Then form(attributes("name")) = "on"
@@ -148,14 +149,17 @@ Public Class Browser
         End Using
     End Function
 
-    ''' <summary>Opens the bill, leaves the tests in skip unchosen and clicks Generate.</summary>
-    Public Function Generate(ByVal ParamArray skip() As String) As String
-        Dim form = FormOf(GetPage())
-        For Each subPdCode In skip
+    ''' <summary>Opens the bill, leaves the tests in skip unchosen, sets the fields in changes (a bill row's as "SUBTEST$field") and clicks Generate.</summary>
+    Public Function Generate(Optional ByVal skip As String() = Nothing, Optional ByVal changes As Dictionary(Of String, String) = Nothing, Optional ByVal page As String = SiteFixture.BillPage) As String
+        Dim form = FormOf(GetPage(page))
+        For Each subPdCode In If(skip, {})
             form.Remove(RowOf(form, subPdCode) & "ChkGenSlno")
         Next
+        For Each change In If(changes, New Dictionary(Of String, String))
+            form(If(change.Key.Contains("$"), RowOf(form, change.Key.Split("$"c)(0)) & change.Key.Split("$"c)(1), change.Key)) = change.Value
+        Next
         form("btSave") = " Generate "
-        Return PostBack(form)
+        Return PostBack(form, page)
     End Function
 
     ''' <summary>Calls a page method of the sample collection page and answers its "d".</summary>
