@@ -144,7 +144,8 @@ Public Class Browser
     End Function
 
     Public Function PostBack(ByVal form As Dictionary(Of String, String), Optional ByVal page As String = SiteFixture.BillPage) As String
-        Using content As New FormUrlEncodedContent(form)
+        Dim body = String.Join("&", form.Select(Function(field) HttpUtility.UrlEncode(field.Key) & "=" & HttpUtility.UrlEncode(field.Value)))
+        Using content As New StringContent(body, Encoding.UTF8, "application/x-www-form-urlencoded")
             Return client.PostAsync(site.BaseUrl & page, content).Result.Content.ReadAsStringAsync().Result
         End Using
     End Function

@@ -1719,6 +1719,7 @@ Partial Class LabResult_SampleCollectionInterface
     Protected Sub btnDosPrint_ServerClick(sender As Object, e As EventArgs) Handles btnDosPrint.ServerClick
         Dim dtsampdata As DataTable
         dtsampdata = ViewState("Sample")
+        Session("SampleData") = dtsampdata
         If dtsampdata.Rows.Count > 0 Then
             _genFun.RunScript(Me, "confirmPrint();", True)
         End If
