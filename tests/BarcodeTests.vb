@@ -23,6 +23,7 @@ Public Class BarcodeTests
     <Fact>
     Public Sub BarCodePrintQueuesEachSampleWithItsCopies()
         Dim html = browser.Generate()
+        Assert.Matches("id=""btnbarCode"" type=""button"" accesskey=""B"" value="" BarCode \[Alt\+B\] "" tabindex", html)
         Assert.Equal("1", browser.CallMethod("BarCodePrint", New With {.SubData = LabelRows(html, 3, 1)}))
         Assert.Equal("1 S1 Serum 3 BIO|1 W1 Whole Blood 1 BIO", site.Value(Queue))
         Assert.Equal("P0001 Mr.JOHN MATHEW OPB1001 45Y Male Cash OP Dr. Meera Nair SV-778 U001",

@@ -12,6 +12,11 @@
     <script type="text/javascript">
         var from = '<%=Request("from") %>';
     </script>
+    <style type="text/css">
+        /* Inline, these two buttons keep only display: Mono's ASP.NET can take a style off an element only when it is its one style. */
+        #btnbarCode { padding: 5px; height: 30px; min-width: 100px; }
+        #btndel { padding: 5px; height: 30px; width: 100px; }
+    </style>
     <script src="../Scripts/json2.min.js"></script>
     <script src="../node_modules/jquery/dist/jquery.min.js" type="text/javascript"></script>
     <script src="../node_modules/jquery-ui/dist/jquery-ui.min.js" type="text/javascript"></script>
@@ -366,8 +371,7 @@
                                 id="btnDosPrint" value="Dos Print " style="padding: 5px; height: 30px; min-width: 100px; display: none;"
                                 tabindex="5" />
                             <input type="button" name="BarCodeButton" class="NewButton eventbarcode" runat="server"
-                                id="btnbarCode" value=" BarCode [Alt+B] " style="padding: 5px; height: 30px;
-                                min-width: 100px; display: none;" tabindex="5" accesskey="B" />
+                                id="btnbarCode" value=" BarCode [Alt+B] " style="display: none;" tabindex="5" accesskey="B" />
                             <input type="button" name="btnTempButton" class="NewButton eventgenerate" runat="server"
                                 id="btnTempButton" value=" Generate [Alt+G]" style="padding: 5px; height: 30px;
                                 min-width: 100px;" tabindex="5" onclick="GenerateSample(this);" accesskey="G"
@@ -375,8 +379,7 @@
                             <input type="button" name="AcceptButton" class="NewButton evetaccept" runat="server"
                                 id="btnAccept" value=" Accept [Alt+A] " style="padding: 5px; height: 30px; width: 100px; display: none;"
                                 tabindex="5" accesskey="A" />
-                            <input type="button" id="btndel" class="NewButton eventdelete" runat="server" style="padding: 5px;
-                                height: 30px; width: 100px; display: none;" value="Delete [Alt+L]" accesskey="L" />
+                            <input type="button" id="btndel" class="NewButton eventdelete" runat="server" style="display: none;" value="Delete [Alt+L]" accesskey="L" />
                             <input type="hidden" id="hdndurations" runat="server" />
                             <input type="hidden" id="hdnmaxduration" runat="server" />
                             <input type="button" id="btnDummyNew" runat="server" class="NewButton" style="padding: 5px;
