@@ -18,6 +18,7 @@
         #btndel { padding: 5px; height: 30px; width: 100px; }
     </style>
     <script src="../Scripts/json2.min.js"></script>
+    <link href="../node_modules/jquery-ui/dist/themes/cupertino/jquery-ui.min.css" rel="stylesheet" type="text/css" />
     <script src="../node_modules/jquery/dist/jquery.min.js" type="text/javascript"></script>
     <script src="../node_modules/jquery-ui/dist/jquery-ui.min.js" type="text/javascript"></script>
     <script src="js/SampleCollectionInterface.js" type="text/javascript"></script>

@@ -21,6 +21,11 @@ function GenerateSample(button) {
     $('#btSave').click();
 }
 
+// Mark All: ticks or clears the generate box of every test still without a sample number.
+$(document).on('click', '#ChkMasterCheck', function () {
+    $('.chkselall:enabled').prop('checked', this.checked);
+});
+
 // Ticks or clears every sample of the acceptance list.
 function SelectAllSamples(checkbox) {
     $('#divAccept .chkAcc').prop('checked', checkbox.checked);
@@ -71,11 +76,15 @@ function openDialog(selector, title, buttons) {
     $(selector).dialog('option', { title: title, modal: true, width: '70%', buttons: buttons }).dialog('open');
 }
 
-// Run by the page's script manager after each load and partial postback: the dialogs' elements come again with each,
-// so the ones left from before go and the new ones are made ready to open and close.
+// Run by the page's script manager after each load and partial postback. The dialogs sit in a holder at the top of the form,
+// ahead of the update panel, so that the page's own $('#divSample').dialog('close') after a refresh still finds the open one;
+// then the ones left from before go and the panel's new elements become the dialogs.
 function pageLoad() {
-    $('body > .ui-dialog .ui-dialog-content').dialog('destroy').remove();
-    $('#divSample, #divAccept').dialog({ autoOpen: false });
+    if (!$('#dialogHolder').length) {
+        $('<div id="dialogHolder"></div>').prependTo('#form1');
+    }
+    $('#dialogHolder .ui-dialog-content').dialog('destroy').remove();
+    $('#UpdatePanel1 #divSample, #UpdatePanel1 #divAccept').dialog({ autoOpen: false, appendTo: '#dialogHolder' });
 }
 
 $(document).on('click', '.eventdelete', function () {
