@@ -1,12 +1,9 @@
 <Collection("Site")>
 Public Class AcceptTests
-    Private ReadOnly site As SiteFixture
-    Private ReadOnly browser As Browser
+    Inherits SiteTest
 
     Public Sub New(ByVal site As SiteFixture)
-        Me.site = site
-        site.ResetDatabase()
-        browser = New Browser(site)
+        MyBase.New(site)
     End Sub
 
     ''' <summary>What the accept dialog's script sends for each row of the acceptance list, without work numbers.</summary>

@@ -2,13 +2,10 @@ Imports System.Text.RegularExpressions
 
 <Collection("Site")>
 Public Class BarcodeTests
-    Private ReadOnly site As SiteFixture
-    Private ReadOnly browser As Browser
+    Inherits SiteTest
 
     Public Sub New(ByVal site As SiteFixture)
-        Me.site = site
-        site.ResetDatabase()
-        browser = New Browser(site)
+        MyBase.New(site)
     End Sub
 
     ''' <summary>What the barcode popup's script sends: each barcode row of the page with its number of copies.</summary>
@@ -51,17 +48,15 @@ Public Class SampleBasedLabelsSite
 End Class
 
 Public Class SampleBasedBarcodeTests
+    Inherits SiteTest
     Implements IClassFixture(Of SampleBasedLabelsSite)
-    Private ReadOnly site As SiteFixture
 
     Public Sub New(ByVal site As SampleBasedLabelsSite)
-        Me.site = site
-        site.ResetDatabase()
+        MyBase.New(site)
     End Sub
 
     <Fact>
     Public Sub SampleBasedLabelsNameTheTestsOfTheirSample()
-        Dim browser As New Browser(site)
         Assert.Equal("1", browser.CallMethod("BarCodePrint", New With {.SubData = BarcodeTests.LabelRows(browser.Generate(), 2, 1)}))
         Assert.Equal("1 S1 Serum 2 FBS,LFT|1 W1 Whole Blood 1 CBC", site.Value(BarcodeTests.Queue))
     End Sub

@@ -1,12 +1,9 @@
 <Collection("Site")>
 Public Class DeleteTests
-    Private ReadOnly site As SiteFixture
-    Private ReadOnly browser As Browser
+    Inherits SiteTest
 
     Public Sub New(ByVal site As SiteFixture)
-        Me.site = site
-        site.ResetDatabase()
-        browser = New Browser(site)
+        MyBase.New(site)
     End Sub
 
     ''' <summary>What the delete dialog's script sends for the row of the list whose sample number is sampleNo.</summary>

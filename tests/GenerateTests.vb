@@ -3,13 +3,10 @@ Imports System.Text.RegularExpressions
 
 <Collection("Site")>
 Public Class GenerateTests
-    Private ReadOnly site As SiteFixture
-    Private ReadOnly browser As Browser
+    Inherits SiteTest
 
     Public Sub New(ByVal site As SiteFixture)
-        Me.site = site
-        site.ResetDatabase()
-        browser = New Browser(site)
+        MyBase.New(site)
     End Sub
 
     <Fact>

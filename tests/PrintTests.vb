@@ -1,12 +1,9 @@
 <Collection("Site")>
 Public Class PrintTests
-    Private ReadOnly site As SiteFixture
-    Private ReadOnly browser As Browser
+    Inherits SiteTest
 
     Public Sub New(ByVal site As SiteFixture)
-        Me.site = site
-        site.ResetDatabase()
-        browser = New Browser(site)
+        MyBase.New(site)
     End Sub
 
     Private Function ClickAfterGenerate(ByVal button As String) As String

@@ -97,6 +97,18 @@ Public Class SiteFixture
     End Sub
 End Class
 
+''' <summary>A test on a site: the start data laid anew and a new browser session for each test.</summary>
+Public MustInherit Class SiteTest
+    Protected ReadOnly site As SiteFixture
+    Protected ReadOnly browser As Browser
+
+    Protected Sub New(ByVal site As SiteFixture)
+        Me.site = site
+        site.ResetDatabase()
+        browser = New Browser(site)
+    End Sub
+End Class
+
 <CollectionDefinition("Site")>
 Public Class SiteCollection
     Implements ICollectionFixture(Of SiteFixture)
