@@ -59,7 +59,7 @@ Public Class GenerateTests
     Public Sub TheDeliveryTimeMovesPastASundayAndAHoliday()
         Dim today = Date.Today
         Dim sunday = today.AddDays(If(today.DayOfWeek = DayOfWeek.Sunday, 7, 7 - today.DayOfWeek))
-        site.Execute("INSERT INTO HOLIDAY VALUES ('HO1', '" & sunday.AddDays(1).ToString("yyyy-MM-dd") & "')")
+        site.Execute("DELETE FROM HOLIDAY; INSERT INTO HOLIDAY VALUES ('HO1', '" & sunday.AddDays(1).ToString("yyyy-MM-dd") & "')")
         Dim html = browser.Generate(changes:=New Dictionary(Of String, String) From {{"hdnmaxduration", CStr((sunday - today).TotalMinutes)}})
         Dim shown = Date.ParseExact(OpenBillTests.TextOf(html, "lblExpTime"), "ddd, dd-MMM-yyyy hh:mm tt", CultureInfo.InvariantCulture)
         Assert.Equal(sunday.AddDays(2), shown.Date)
