@@ -28,15 +28,11 @@ Public Class DeleteTests
         form("__EVENTTARGET") = "btnRefresh"
         Dim html = browser.PostBack(form)
         Assert.Equal("S1|S1|S1|S1|S1|", OpenBillTests.All(html, "RptBillDetails_ctl\d+_txtSampleNo_\d+""[^>]*value=""([^""]*)"""))
-        Assert.Contains(RowOf(html, "CBC") & "ChkGenSlno", Browser.FormOf(html).Keys)
         form = Browser.FormOf(html)
+        Assert.Contains(Browser.RowOf(form, "CBC") & "ChkGenSlno", form.Keys)
         form("__EVENTTARGET") = "btnDummyNew"
         Assert.Equal("S1|S1|S1|S1|S1", OpenBillTests.All(browser.PostBack(form), "RptSample_ctl\d+_txtSampleNo_\d+""[^>]*value=""([^""]*)"""))
     End Sub
-
-    Private Shared Function RowOf(ByVal html As String, ByVal subPdCode As String) As String
-        Return Browser.RowOf(Browser.FormOf(html), subPdCode)
-    End Function
 
     <Fact>
     Public Sub DeletingASampleNumberThatIsNotThereFails()

@@ -38,16 +38,15 @@ Namespace Cylaza.Mediware.CAS.Core
         ''' <summary>The lab tests of a bill, one row a sub test; groupWiseView Y gives one row a bill line, whose sample number stays empty while one of its sub tests has none.</summary>
         Public Function GetBillDetailsByBillNo(ByVal billNo As String, ByVal billSlno As String, ByVal hoCode As String, ByVal pgCodes As String, ByVal groupWiseView As String) As DataTable
             Dim values As New List(Of Object) From {hoCode, billNo, billSlno}
-            Dim sql = BillDetailsSql
             Dim filter = ""
             If pgCodes.Trim().Length > 0 Then
                 filter = " AND M.PG_CODE " & InList(pgCodes, values)
             End If
             If groupWiseView = "Y" Then
                 ' With a single MIN(), SQLite takes the other columns from the row it picked: a sub test without a sample number when there is one.
-                Return GetTable(sql & ", MIN(T.SMC_SLNO IS NOT NULL) AS SAMPLED" & BillDetailsFrom & filter & " GROUP BY T.BMC_SLNO, T.BMC_CNT ORDER BY T.BMC_CNT", values.ToArray())
+                Return GetTable(BillDetailsSql & ", MIN(T.SMC_SLNO IS NOT NULL) AS SAMPLED" & BillDetailsFrom & filter & " GROUP BY T.BMC_SLNO, T.BMC_CNT ORDER BY T.BMC_CNT", values.ToArray())
             End If
-            Return GetTable(sql & BillDetailsFrom & filter & " ORDER BY T.BMC_CNT, T.TSC_MAIN_PDCODESUB, T.TSC_PDCODESUB", values.ToArray())
+            Return GetTable(BillDetailsSql & BillDetailsFrom & filter & " ORDER BY T.BMC_CNT, T.TSC_MAIN_PDCODESUB, T.TSC_PDCODESUB", values.ToArray())
         End Function
 
         Public Function GetBillDetailsParam(ByVal quotedBsno As String, ByVal hoCode As String) As DataTable
