@@ -36,6 +36,10 @@ Public Class OpenBillTests
         Assert.Contains("id='txtsampleNo_0' value='W7'", html)
         Assert.Contains("value=""14/12/2026 11:00:00 AM""", html)
         Assert.Matches("_selWorkGroup_0""[^>]*>\s*<option value=""WG2"">Haematology Bench</option>", html)
+
+        html = browser.GetPage("SampleCollectionInterface.aspx?Pt_No=P0001&IPOP=O")
+        Assert.Equal("John Mathew", TextOf(html, "Div_Patient_Name"))
+        Assert.Contains("id=""hdnvisitno"" type=""hidden"" value=""V0001""", html)
     End Sub
 
     <Fact>

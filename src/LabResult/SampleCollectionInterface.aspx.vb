@@ -53,16 +53,16 @@ Partial Class LabResult_SampleCollectionInterface
                 LoadPatientInfo(Request("Pt_No").Trim().ToString())
                 hdnptno.Value = Request("Pt_No").Trim().ToString()
 
-                Dim ExecuteProc As Boolean = _SampleCollectionBLL.ExecuteLabProcedure(Request("Pt_No"), Request("Bsno").Trim())
+                Dim ExecuteProc As Boolean = _SampleCollectionBLL.ExecuteLabProcedure(Request("Pt_No"), If(Request("Bsno"), "").Trim())
             ElseIf Not IsNothing(Request("BillNo")) Then
-                Dim ExecuteProc As Boolean = _SampleCollectionBLL.ExecuteLabProcedure("", Request("Bsno").Trim())
+                Dim ExecuteProc As Boolean = _SampleCollectionBLL.ExecuteLabProcedure("", If(Request("Bsno"), "").Trim())
             End If
 
             '#End Region
 
             '#Region "Bill Details"
-            If Not IsNothing(Request("Bsno").Trim().ToString()) Then
-                If Not IsNothing(Request("Bsno").Trim().ToString()) Then
+            If Not IsNothing(Request("Bsno")) Then
+                If Not IsNothing(Request("Bsno")) Then
                     billSlno = Request("Bsno").Trim().ToString()
                 Else
                     billSlno = ""
@@ -102,7 +102,7 @@ Partial Class LabResult_SampleCollectionInterface
             '#Region "Get Bill Details"
             Dim strbillno As String = ""
             If Not IsNothing(BillParameter) Then
-                If Not IsNothing(Request("Bsno").Trim().ToString()) Then
+                If Not IsNothing(Request("Bsno")) Then
                     billSlno = Request("Bsno").Trim().ToString()
                     strbillno = "'" & Request("Bsno").Trim().ToString().Replace("'", "''") & "'"
                 End If
@@ -835,6 +835,9 @@ Partial Class LabResult_SampleCollectionInterface
 
         Catch ex As Exception
             _genFun.AddToLogFile("Method : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " + ex.Message + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl, ex, "", "")
+            _genFun.RunScript(Me, "ShowError('Warning','Sample number not generated')", False)
+            _genFun.RunScript(Me, "$('#divExpTime').hide();", True)
+            btnTempButton.Disabled = False
         End Try
     End Sub
     Private Sub displayExpDeliveryTime()
@@ -1025,7 +1028,7 @@ Partial Class LabResult_SampleCollectionInterface
 
             For Each dr In dtpg.Select("", "PGC_DESC")
                 If hdnNSCode.Value <> "" Then
-                    If hdnNSCode.Value.Contains(dr("PG_CODE").ToString) Then
+                    If hdnNSCode.Value.Replace("'", "").Split(","c).Contains(dr("PG_CODE").ToString) Then
                         active = " class='Active' "
                         checked = " checked='checked' "
                         pgcode = pgcode & dr("PG_CODE") & ","
@@ -1072,7 +1075,7 @@ Partial Class LabResult_SampleCollectionInterface
                 sampleToSteam.MultiHospitalCode = HttpContext.Current.Session("HoCode").ToString().Trim()
                 sampleToSteam.BillCnt = dictData("BillCnt").Trim.ToString
                 sampleToSteam.SampleNo = dictData("SampleNo").Trim.ToString
-                sampleToSteam.UserName = Environment.UserName
+                sampleToSteam.UserName = HttpContext.Current.Session("UserName").ToString().Trim()
                 sampleToSteam.UserDomainName = Environment.UserDomainName
                 sampleToSteam.MachineName = genFun.GetClientIPAddress()
                 sampleToSteam.Remarks = dictData("Remarks").Trim.ToString.Replace("'", "''")
@@ -1179,7 +1182,7 @@ Partial Class LabResult_SampleCollectionInterface
                         sampleAccept.LastNo = dictData("LastNo").ToString()
                         sampleAccept.WorkListNo = dictData("WorkListNo").ToString()
                     Else
-                        If (dictData("WorkListNo") = "") Then
+                        If (Not dictData.ContainsKey("WorkListNo") OrElse dictData("WorkListNo") = "") Then
                             Return "Please generate work order number."
                         End If
                     End If
@@ -1443,7 +1446,7 @@ Partial Class LabResult_SampleCollectionInterface
                         mainAlias = mainAlias.TrimEnd(","c)
                         sampleNos = sampleNos.TrimEnd(","c)
                         For Each dictSample As Dictionary(Of String, String) In SubData
-                            If sampleNos.Contains(dictSample("SampleNo").ToString().Trim()) Then
+                            If sampleNos.Split(","c).Contains(dictSample("SampleNo").ToString().Trim()) Then
                                 Dim objQueue_Collection_dto As New SampleCollectionPrintDto
                                 objQueue_Collection_dto.Age = patAge
                                 objQueue_Collection_dto.BillType = billType
@@ -1481,6 +1484,7 @@ Partial Class LabResult_SampleCollectionInterface
             Return PrintResult
         Catch ex As Exception
             genFun.AddToLogFile("Method : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " + ex.Message + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl, ex, "", "")
+            Return ""
         End Try
     End Function
 
@@ -1654,7 +1658,7 @@ Partial Class LabResult_SampleCollectionInterface
             Return PrintResult
         Catch ex As Exception
             genFun.AddToLogFile("Method : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " + ex.Message + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl, ex, "", "")
-            Return PrintResult = ""
+            Return ""
         End Try
     End Function
     Protected Sub btnDummyNew_ServerClick(sender As Object, e As EventArgs) Handles btnDummyNew.ServerClick
