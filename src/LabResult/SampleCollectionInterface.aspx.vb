@@ -50,8 +50,8 @@ Partial Class LabResult_SampleCollectionInterface
                 pt_No = Request("Pt_No")
             End If
             If pt_No.Trim.Length > 0 Then
-                LoadPatientInfo(Request("Pt_No").Trim().ToString())
-                hdnptno.Value = Request("Pt_No").Trim().ToString()
+                LoadPatientInfo(Request("Pt_No").Trim())
+                hdnptno.Value = Request("Pt_No").Trim()
 
                 Dim ExecuteProc As Boolean = _SampleCollectionBLL.ExecuteLabProcedure(Request("Pt_No"), If(Request("Bsno"), "").Trim())
             ElseIf Not IsNothing(Request("BillNo")) Then
@@ -63,7 +63,7 @@ Partial Class LabResult_SampleCollectionInterface
             '#Region "Bill Details"
             If Not IsNothing(Request("Bsno")) Then
                 If Not IsNothing(Request("Bsno")) Then
-                    billSlno = Request("Bsno").Trim().ToString()
+                    billSlno = Request("Bsno").Trim()
                 Else
                     billSlno = ""
                 End If
@@ -71,7 +71,7 @@ Partial Class LabResult_SampleCollectionInterface
                     If hdnNSCode.Value.Trim.Length = 0 Then
                         FillProcedures()
                     End If
-                    GetBillDetailsByBillNo(Request("BillNo").Trim().ToString(), billSlno, Session("PgCode"))
+                    GetBillDetailsByBillNo(Request("BillNo").Trim(), billSlno, Session("PgCode"))
                 End If
             End If
             '#End Region
@@ -103,8 +103,8 @@ Partial Class LabResult_SampleCollectionInterface
             Dim strbillno As String = ""
             If Not IsNothing(BillParameter) Then
                 If Not IsNothing(Request("Bsno")) Then
-                    billSlno = Request("Bsno").Trim().ToString()
-                    strbillno = "'" & Request("Bsno").Trim().ToString().Replace("'", "''") & "'"
+                    billSlno = Request("Bsno").Trim()
+                    strbillno = "'" & Request("Bsno").Trim().Replace("'", "''") & "'"
                 End If
                 Dim dt As DataTable
                 dt = New SampleCollectionBLL().GetBillDetailsParam(strbillno, Session("HoCode"))
@@ -271,12 +271,12 @@ Partial Class LabResult_SampleCollectionInterface
             Dim dtBillDetails As New DataTable
             Dim dtrow As DataRow = Nothing
             If PgCodes.IndexOf("'") < 0 Then
-                PgCodes = "'" + PgCodes.ToString.Replace(",", "','") + "'"
+                PgCodes = "'" + PgCodes.Replace(",", "','") + "'"
             End If
             If IsNothing(Request("from")) Then
                 dtBillDetails = _SampleCollectionBLL.GetBillDetailsByBillNo(BillNo, BillSlnoValue, Session("HoCode").ToString.Trim, PgCodes, GroupWiseView)
 
-            ElseIf Request("from").ToString.Trim.Length > 0 Then
+            ElseIf Request("from").Trim.Length > 0 Then
                 If Request("from") = "Sample" Then
                     dtBillDetails = _SampleCollectionBLL.GetBillDetailsByBillNo(BillNo, BillSlnoValue, Session("HoCode").ToString.Trim, PgCodes, "N")
                 Else
@@ -584,9 +584,9 @@ Partial Class LabResult_SampleCollectionInterface
                 Next
             ElseIf GroupWiseView = "G" Then
                 Dim dtTemp1 As New DataTable
-                Dim Nursestationcode As String = hdnNSCode.Value.ToString
+                Dim Nursestationcode As String = hdnNSCode.Value
                 Dim dtNew As New DataTable
-                dtNew = _SampleCollectionBLL.GetBillDetailsByBillNo(Request("BillNo"), hidbmcslno.Value, Session("HoCode").ToString.Trim, hdnNSCode.Value.ToString.TrimEnd(","c), GroupWiseView)
+                dtNew = _SampleCollectionBLL.GetBillDetailsByBillNo(Request("BillNo"), hidbmcslno.Value, Session("HoCode").ToString.Trim, hdnNSCode.Value.TrimEnd(","c), GroupWiseView)
                 If dtNew.Select("", "BMC_CNT").Count > 0 Then
                     dtTemp1 = dtNew.Select("", "BMC_CNT").CopyToDataTable
                 End If
@@ -732,8 +732,8 @@ Partial Class LabResult_SampleCollectionInterface
 
             Else
                 Dim dtNew As New DataTable
-                Dim Nursestationcode As String = hdnNSCode.Value.ToString
-                dtNew = _SampleCollectionBLL.GetBillDetailsByBillNo(Request("BillNo"), hidbmcslno.Value, Session("HoCode").ToString.Trim, hdnNSCode.Value.ToString.TrimEnd(","c), "N")
+                Dim Nursestationcode As String = hdnNSCode.Value
+                dtNew = _SampleCollectionBLL.GetBillDetailsByBillNo(Request("BillNo"), hidbmcslno.Value, Session("HoCode").ToString.Trim, hdnNSCode.Value.TrimEnd(","c), "N")
                 For i = 0 To RptBillDetails.Items.Count - 1
                     With RptBillDetails
                         Dim Selchkbox As HtmlInputCheckBox
@@ -1068,23 +1068,23 @@ Partial Class LabResult_SampleCollectionInterface
             For Each dictData As Dictionary(Of String, String) In Data
 
                 Dim sampleToSteam As New SampleCollectionDto
-                sampleToSteam.BillSlno = dictData("BillSlno").Trim.ToString
-                sampleToSteam.MainPdCode = dictData("MainPdCode").Trim.ToString
-                sampleToSteam.SubPdCode = dictData("SubPdCode").Trim.ToString
+                sampleToSteam.BillSlno = dictData("BillSlno").Trim
+                sampleToSteam.MainPdCode = dictData("MainPdCode").Trim
+                sampleToSteam.SubPdCode = dictData("SubPdCode").Trim
                 sampleToSteam.UserCode = HttpContext.Current.Session("UserCode").ToString().Trim()
                 sampleToSteam.MultiHospitalCode = HttpContext.Current.Session("HoCode").ToString().Trim()
-                sampleToSteam.BillCnt = dictData("BillCnt").Trim.ToString
-                sampleToSteam.SampleNo = dictData("SampleNo").Trim.ToString
+                sampleToSteam.BillCnt = dictData("BillCnt").Trim
+                sampleToSteam.SampleNo = dictData("SampleNo").Trim
                 sampleToSteam.UserName = HttpContext.Current.Session("UserName").ToString().Trim()
                 sampleToSteam.UserDomainName = Environment.UserDomainName
                 sampleToSteam.MachineName = genFun.GetClientIPAddress()
-                sampleToSteam.Remarks = dictData("Remarks").Trim.ToString.Replace("'", "''")
-                sampleToSteam.PatientName = dictData("PatientName").Trim.ToString
-                sampleToSteam.PatientID = dictData("PatientID").Trim.ToString
-                genFun.ConvertToDate(dictData("Sampledate").Trim.ToString, sampleToSteam.Sampledate, "dd/MM/yyyy hh:mm:ss tt")
-                sampleToSteam.SampleName = dictData("SampleName").Trim.ToString
+                sampleToSteam.Remarks = dictData("Remarks").Trim.Replace("'", "''")
+                sampleToSteam.PatientName = dictData("PatientName").Trim
+                sampleToSteam.PatientID = dictData("PatientID").Trim
+                genFun.ConvertToDate(dictData("Sampledate").Trim, sampleToSteam.Sampledate, "dd/MM/yyyy hh:mm:ss tt")
+                sampleToSteam.SampleName = dictData("SampleName").Trim
                 sampleToSteam.AppName = "Lab Result " + AssemblyInfo.GetVersionNumber() + " SCI"
-                sampleToSteam.SampCollRequired = dictData("SampCollRequired").Trim.ToString
+                sampleToSteam.SampCollRequired = dictData("SampCollRequired").Trim
 
                 sampleList.Add(sampleToSteam)
 
@@ -1335,16 +1335,16 @@ Partial Class LabResult_SampleCollectionInterface
                         objQueue_Collection_dto.Age = patAge
                         objQueue_Collection_dto.BillType = billType
                         objQueue_Collection_dto.Gender = patGender
-                        objQueue_Collection_dto.NoCopy = CInt(dictSample("PrintQty").ToString().Trim())
+                        objQueue_Collection_dto.NoCopy = CInt(dictSample("PrintQty").Trim())
                         objQueue_Collection_dto.Ptno = If(IsDBNull(dtGrouping.Rows(0)("PT_NO").ToString()), "", dtGrouping.Rows(0)("PT_NO").ToString())
                         objQueue_Collection_dto.Ptname = dtGrouping.Rows(0)("Prefix").ToString + "." + dtGrouping.Rows(0)("PTC_NAME").ToString
-                        objQueue_Collection_dto.SampleNo = dictSample("SampleNo").ToString().Trim()
+                        objQueue_Collection_dto.SampleNo = dictSample("SampleNo").Trim()
                         objQueue_Collection_dto.Bilno = dtGrouping.Rows(0)("BM_NO").ToString()
                         objQueue_Collection_dto.UserCode = HttpContext.Current.Session("UserCode").ToString.Trim
                         objQueue_Collection_dto.PType = patType
                         objQueue_Collection_dto.SampleChar = dtGrouping.Rows(0)("PGC_ALIAS").ToString + ActSampChar
-                        If dtGrouping.Select("SMC_SLNO='" + dictSample("SampleNo").ToString().Trim() + "'").Count > 0 Then
-                            Dim samplebill As DataTable = dtGrouping.Select("SMC_SLNO='" + dictSample("SampleNo").ToString().Trim() + "'").CopyToDataTable
+                        If dtGrouping.Select("SMC_SLNO='" + dictSample("SampleNo").Trim() + "'").Count > 0 Then
+                            Dim samplebill As DataTable = dtGrouping.Select("SMC_SLNO='" + dictSample("SampleNo").Trim() + "'").CopyToDataTable
                             genFun.ConvertToDate(genFun.GetDateString(CDate(samplebill.Rows(0)("SMC_DATE").ToString()), "dd/MM/yyyy hh:mm tt"), objQueue_Collection_dto.SampleDate, "dd/MM/yyyy hh:mm tt")
                         Else
                             objQueue_Collection_dto.SampleDate = Date.MinValue
@@ -1446,21 +1446,21 @@ Partial Class LabResult_SampleCollectionInterface
                         mainAlias = mainAlias.TrimEnd(","c)
                         sampleNos = sampleNos.TrimEnd(","c)
                         For Each dictSample As Dictionary(Of String, String) In SubData
-                            If sampleNos.Split(","c).Contains(dictSample("SampleNo").ToString().Trim()) Then
+                            If sampleNos.Split(","c).Contains(dictSample("SampleNo").Trim()) Then
                                 Dim objQueue_Collection_dto As New SampleCollectionPrintDto
                                 objQueue_Collection_dto.Age = patAge
                                 objQueue_Collection_dto.BillType = billType
                                 objQueue_Collection_dto.Gender = patGender
-                                objQueue_Collection_dto.NoCopy = CInt(dictSample("PrintQty").ToString().Trim())
+                                objQueue_Collection_dto.NoCopy = CInt(dictSample("PrintQty").Trim())
                                 objQueue_Collection_dto.Ptno = If(IsDBNull(dtGrouping.Rows(0)("PT_NO").ToString()), "", dtGrouping.Rows(0)("PT_NO").ToString())
                                 objQueue_Collection_dto.Ptname = dtGrouping.Rows(0)("Prefix").ToString + "." + dtGrouping.Rows(0)("PTC_NAME").ToString
-                                objQueue_Collection_dto.SampleNo = dictSample("SampleNo").ToString().Trim()
+                                objQueue_Collection_dto.SampleNo = dictSample("SampleNo").Trim()
                                 objQueue_Collection_dto.Bilno = dtGrouping.Rows(0)("BM_NO").ToString()
                                 objQueue_Collection_dto.UserCode = HttpContext.Current.Session("UserCode").ToString.Trim
                                 objQueue_Collection_dto.PType = patType
                                 objQueue_Collection_dto.SampleChar = mainAlias
-                                If dtGrouping.Select("SMC_SLNO='" + dictSample("SampleNo").ToString().Trim() + "'").Count > 0 Then
-                                    Dim samplebill As DataTable = dtGrouping.Select("SMC_SLNO='" + dictSample("SampleNo").ToString().Trim() + "'").CopyToDataTable
+                                If dtGrouping.Select("SMC_SLNO='" + dictSample("SampleNo").Trim() + "'").Count > 0 Then
+                                    Dim samplebill As DataTable = dtGrouping.Select("SMC_SLNO='" + dictSample("SampleNo").Trim() + "'").CopyToDataTable
                                     genFun.ConvertToDate(genFun.GetDateString(CDate(samplebill.Rows(0)("SMC_DATE").ToString()), "dd/MM/yyyy hh:mm tt"), objQueue_Collection_dto.SampleDate, "dd/MM/yyyy hh:mm tt")
                                 Else
                                     objQueue_Collection_dto.SampleDate = Date.MinValue
@@ -1512,13 +1512,13 @@ Partial Class LabResult_SampleCollectionInterface
     End Sub
 
     Protected Sub btnRefresh_ServerClick(sender As Object, e As EventArgs) Handles btnRefresh.ServerClick
-        GetBillDetailsByBillNo(Request("BillNo").Trim().ToString(), Request("Bsno"), Session("PgCode"))
+        GetBillDetailsByBillNo(Request("BillNo").Trim(), Request("Bsno"), Session("PgCode"))
         btnAccept.Disabled = False
         _genFun.RunScript(Me, "$('#btnPrint').hide();$('#btnDosPrint').hide();$('#btnbarCode').hide();$('#divSample').dialog('close');", True)
     End Sub
 
     Protected Sub btndummy_ServerClick(sender As Object, e As EventArgs) Handles btndummy.ServerClick
-        GetBillDetailsByBillNo(Request("BillNo").Trim().ToString(), billSlno, Session("PgCode"))
+        GetBillDetailsByBillNo(Request("BillNo").Trim(), billSlno, Session("PgCode"))
     End Sub
 
     Public Function TrimData(ByVal Val As Object) As String
