@@ -10,7 +10,6 @@ Imports Cylaza.Mediware.CAS.Domain
 
 Partial Class LabResult_SampleCollectionInterface
     Inherits System.Web.UI.Page
-    Dim DtList As New DataTable
     Dim _genFun As New GenFunction
     Dim _SampleCollectionBLL As New SampleCollectionBLL
     Dim billSlno As String 'global variable for Bill Slno received from Query string- Being used for Reload procedure grid while Deleting sample number
@@ -53,9 +52,9 @@ Partial Class LabResult_SampleCollectionInterface
                 LoadPatientInfo(Request("Pt_No").Trim())
                 hdnptno.Value = Request("Pt_No").Trim()
 
-                Dim ExecuteProc As Boolean = _SampleCollectionBLL.ExecuteLabProcedure(Request("Pt_No"), If(Request("Bsno"), "").Trim())
+                _SampleCollectionBLL.ExecuteLabProcedure(Request("Pt_No"), If(Request("Bsno"), "").Trim())
             ElseIf Not IsNothing(Request("BillNo")) Then
-                Dim ExecuteProc As Boolean = _SampleCollectionBLL.ExecuteLabProcedure("", If(Request("Bsno"), "").Trim())
+                _SampleCollectionBLL.ExecuteLabProcedure("", If(Request("Bsno"), "").Trim())
             End If
 
             '#End Region
@@ -194,7 +193,6 @@ Partial Class LabResult_SampleCollectionInterface
         objPatient = New PatientBLL
         objInPatient = New InPatientBLL
         dtPatient = New DataTable
-        Dim dtIP As New DataTable
         Try
             If PatCode.Length > 0 Then
                 dtPatient = objPatient.GetPatientById(PatCode, "", "", "", "")
@@ -260,11 +258,8 @@ Partial Class LabResult_SampleCollectionInterface
     '#Region "Get Bill Details"
 
     Private Sub GetBillDetailsByBillNo(ByVal BillNo As String, Optional ByVal BillSlnoValue As String = "", Optional ByVal PgCodes As String = "")
-        Dim ChkCount As Integer = 0
-        Dim cnt As Integer = 0
         Dim pdsubcode As String = ""
         Dim mainpdcode As String = ""
-        Dim pdsubcode_prev As String = ""
         Dim mainpdcode_prev As String = ""
         Try
             _genFun.CheckSession()
@@ -455,7 +450,6 @@ Partial Class LabResult_SampleCollectionInterface
                 RptBillDetails.DataBind()
             End If
             ' Get Generated Sample Count
-            Dim chkindex As Integer = 0
             Dim count As Integer = 0
             Dim indexPdCode As New ArrayList
             Dim dr_temp() As DataRow
@@ -484,7 +478,6 @@ Partial Class LabResult_SampleCollectionInterface
                                     CType((.Items(i).FindControl("ChkGenSlno")), HtmlControls.HtmlInputCheckBox).Checked = True
                                 End If
                                 indexPdCode.Add(PdCod)
-                                chkindex += 1
                             End If
                         Else
                             CType((.Items(i).FindControl("ChkGenSlno")), HtmlControls.HtmlInputCheckBox).Checked = False
@@ -558,9 +551,7 @@ Partial Class LabResult_SampleCollectionInterface
                             sampleDto.UserDomainName = Environment.UserDomainName
                             sampleDto.MachineName = _genFun.GetClientIPAddress()
                             sampleDto.AppName = "LR"
-                            Dim code As String
-                            code = SampNoGenType
-                            Select Case code
+                            Select Case SampNoGenType
                                 Case "T"
                                     If CType(.Items(i).FindControl("hidBarcodeChar"), HtmlInputHidden).Value.Trim.Length > 0 Then
                                         sampleDto.SampleNogenerationChar = CType(.Items(i).FindControl("hidBarcodeChar"), HtmlInputHidden).Value.Trim
@@ -584,7 +575,6 @@ Partial Class LabResult_SampleCollectionInterface
                 Next
             ElseIf GroupWiseView = "G" Then
                 Dim dtTemp1 As New DataTable
-                Dim Nursestationcode As String = hdnNSCode.Value
                 Dim dtNew As New DataTable
                 dtNew = _SampleCollectionBLL.GetBillDetailsByBillNo(Request("BillNo"), hidbmcslno.Value, Session("HoCode").ToString.Trim, hdnNSCode.Value.TrimEnd(","c), GroupWiseView)
                 If dtNew.Select("", "BMC_CNT").Count > 0 Then
@@ -618,9 +608,7 @@ Partial Class LabResult_SampleCollectionInterface
                                     sampleDto.UserDomainName = Environment.UserDomainName
                                     sampleDto.MachineName = _genFun.GetClientIPAddress()
                                     sampleDto.AppName = "LR"
-                                    Dim code As String
-                                    code = SampNoGenType
-                                    Select Case code
+                                    Select Case SampNoGenType
                                         Case "T"
                                             Dim barcodechar As String = ""
                                             Dim sampletypechar As String = ""
@@ -683,9 +671,7 @@ Partial Class LabResult_SampleCollectionInterface
                                     sampleDto.UserDomainName = Environment.UserDomainName
                                     sampleDto.MachineName = _genFun.GetClientIPAddress()
                                     sampleDto.AppName = "LR"
-                                    Dim code As String
-                                    code = SampNoGenType
-                                    Select Case code
+                                    Select Case SampNoGenType
                                         Case "T"
                                             Dim barcodechar As String = ""
                                             Dim sampletypechar As String = ""
@@ -732,7 +718,6 @@ Partial Class LabResult_SampleCollectionInterface
 
             Else
                 Dim dtNew As New DataTable
-                Dim Nursestationcode As String = hdnNSCode.Value
                 dtNew = _SampleCollectionBLL.GetBillDetailsByBillNo(Request("BillNo"), hidbmcslno.Value, Session("HoCode").ToString.Trim, hdnNSCode.Value.TrimEnd(","c), "N")
                 For i = 0 To RptBillDetails.Items.Count - 1
                     With RptBillDetails
@@ -761,9 +746,7 @@ Partial Class LabResult_SampleCollectionInterface
                                 sampleDto.UserDomainName = Environment.UserDomainName
                                 sampleDto.MachineName = _genFun.GetClientIPAddress()
                                 sampleDto.AppName = "LR"
-                                Dim code As String
-                                code = SampNoGenType
-                                Select Case code
+                                Select Case SampNoGenType
                                     Case "T"
                                         Dim barcodechar As String = ""
                                         Dim sampletypechar As String = ""
@@ -856,9 +839,7 @@ Partial Class LabResult_SampleCollectionInterface
         Dim holidaystr As String = ""
         Dim numberOfDays As Integer = 0
         Dim holidayDateCount As Integer = 0
-        Dim result As New List(Of DateTime)
         If (Not IsDBNull(hdnmaxduration.Value.Trim()) And hdnmaxduration.Value.Trim() <> "-Infinity" And hdnmaxduration.Value.Trim() <> "0") Then
-            Dim hdndur As String = hdnmaxduration.Value
             testDuration = CInt(Val(hdnmaxduration.Value))
             newdateold = DateTime.Now
             newdate = newdateold.AddMinutes(testDuration)
@@ -1106,13 +1087,9 @@ Partial Class LabResult_SampleCollectionInterface
     Public Shared Function GenerateWorkNo(ByVal Data As List(Of Dictionary(Of String, String))) As List(Of Dictionary(Of String, String))
 
 
-        Dim dtOld As New DataTable
-        dtOld.Columns.Add("LastNo")
-        dtOld.Columns.Add("WGCode")
         Dim genFun As New GenFunction
         Try
             Dim LabOutlet As String = New LabResultBLL().GetLabOutLet(HttpContext.Current.Session("HoCode").ToString().Trim()).Trim
-            Dim rowOld As DataRow
             Dim dtSampGenNo As DataTable
             Dim dictFinal As New List(Of Dictionary(Of String, String))
             Dim distcWGList As List(Of String) = Data.Where(Function(dict) dict.ContainsKey("WorkGroupCode")).Select(Function(dict) dict("WorkGroupCode")).Distinct.ToList
@@ -1124,7 +1101,6 @@ Partial Class LabResult_SampleCollectionInterface
                         Dim dictWorkNo As New Dictionary(Of String, String)
                         Dim wggenstring = filterWorkGroup(0)("WGC_STARTCHAR")
                         Dim Lcode = filterWorkGroup(0)("WGN_LASTNO")
-                        rowOld = dtOld.NewRow
                         Dim LastCode As Object = wggenstring & (Lcode + 1)
                         dictWorkNo.Add("LastNo", LastCode)
                         dictWorkNo.Add("Code", distcWGList(i))
