@@ -29,11 +29,11 @@ Partial Class LabResult_SampleCollectionInterface
             Else
                 LabOutlet = Session("LbCode").ToString()
             End If
-            Dim objd As Object
-            objd = New LabResultBLL().GetLabParameter(CStr(Session("HoCode")), LabOutlet)
+            Dim objLab As Object
+            objLab = New LabResultBLL().GetLabParameter(CStr(Session("HoCode")), LabOutlet)
 
-            If Not IsNothing(objd) Then
-                With (objd)
+            If Not IsNothing(objLab) Then
+                With (objLab)
                     hidSampCollRequired.Value = .SCRequired
                     AcceptanceRequired = .SCRequired
                     WorkListRequired = .WorkListRequired
@@ -625,17 +625,17 @@ Partial Class LabResult_SampleCollectionInterface
                                             End If
                                         Case "N"
                                             Dim barcodechar As String = ""
-                                            Dim prgrpname As String = ""
+                                            Dim progroupchar As String = ""
                                             If Not IsDBNull(dr("PDC_BARCODECHAR")) Then
                                                 barcodechar = dr("PDC_BARCODECHAR")
                                             End If
                                             If Not IsDBNull(dr("PG_SAMPCH")) Then
-                                                prgrpname = dr("PG_SAMPCH")
+                                                progroupchar = dr("PG_SAMPCH")
                                             End If
                                             If barcodechar.Trim.Length > 0 Then
                                                 sampleDto.SampleNogenerationChar = barcodechar.Trim
-                                            ElseIf prgrpname.Trim.Length > 0 Then
-                                                sampleDto.SampleNogenerationChar = prgrpname.Trim
+                                            ElseIf progroupchar.Trim.Length > 0 Then
+                                                sampleDto.SampleNogenerationChar = progroupchar.Trim
                                             End If
                                         Case Else
                                             Dim barcodechar As String = ""
@@ -688,17 +688,17 @@ Partial Class LabResult_SampleCollectionInterface
                                             End If
                                         Case "N"
                                             Dim barcodechar As String = ""
-                                            Dim prgrpname As String = ""
+                                            Dim progroupchar As String = ""
                                             If Not IsDBNull(dr("PDC_BARCODECHAR")) Then
                                                 barcodechar = dr("PDC_BARCODECHAR")
                                             End If
                                             If Not IsDBNull(dr("PG_SAMPCH")) Then
-                                                prgrpname = dr("PG_SAMPCH")
+                                                progroupchar = dr("PG_SAMPCH")
                                             End If
                                             If barcodechar.Trim.Length > 0 Then
                                                 sampleDto.SampleNogenerationChar = barcodechar.Trim
-                                            ElseIf prgrpname.Trim.Length > 0 Then
-                                                sampleDto.SampleNogenerationChar = prgrpname.Trim
+                                            ElseIf progroupchar.Trim.Length > 0 Then
+                                                sampleDto.SampleNogenerationChar = progroupchar.Trim
                                             End If
                                         Case Else
                                             Dim barcodechar As String = ""
@@ -763,17 +763,17 @@ Partial Class LabResult_SampleCollectionInterface
                                         End If
                                     Case "N"
                                         Dim barcodechar As String = ""
-                                        Dim prgrpname As String = ""
+                                        Dim progroupchar As String = ""
                                         If Not IsDBNull(dr("PDC_BARCODECHAR")) Then
                                             barcodechar = dr("PDC_BARCODECHAR")
                                         End If
                                         If Not IsDBNull(dr("PG_SAMPCH")) Then
-                                            prgrpname = dr("PG_SAMPCH")
+                                            progroupchar = dr("PG_SAMPCH")
                                         End If
                                         If barcodechar.Trim.Length > 0 Then
                                             sampleDto.SampleNogenerationChar = barcodechar.Trim
-                                        ElseIf prgrpname.Trim.Length > 0 Then
-                                            sampleDto.SampleNogenerationChar = prgrpname.Trim
+                                        ElseIf progroupchar.Trim.Length > 0 Then
+                                            sampleDto.SampleNogenerationChar = progroupchar.Trim
                                         End If
                                     Case Else
                                         Dim barcodechar As String = ""
@@ -1044,34 +1044,34 @@ Partial Class LabResult_SampleCollectionInterface
 
         Dim sampleList As New List(Of SampleCollectionDto)
         Dim genFun As New GenFunction
-        Dim sampleToSteamProcess As New SampleCollectionBLL
+        Dim sampleDeleteProcess As New SampleCollectionBLL
         Try
             For Each dictData As Dictionary(Of String, String) In Data
 
-                Dim sampleToSteam As New SampleCollectionDto
-                sampleToSteam.BillSlno = dictData("BillSlno").Trim
-                sampleToSteam.MainPdCode = dictData("MainPdCode").Trim
-                sampleToSteam.SubPdCode = dictData("SubPdCode").Trim
-                sampleToSteam.UserCode = HttpContext.Current.Session("UserCode").ToString().Trim()
-                sampleToSteam.MultiHospitalCode = HttpContext.Current.Session("HoCode").ToString().Trim()
-                sampleToSteam.BillCnt = dictData("BillCnt").Trim
-                sampleToSteam.SampleNo = dictData("SampleNo").Trim
-                sampleToSteam.UserName = HttpContext.Current.Session("UserName").ToString().Trim()
-                sampleToSteam.UserDomainName = Environment.UserDomainName
-                sampleToSteam.MachineName = genFun.GetClientIPAddress()
-                sampleToSteam.Remarks = dictData("Remarks").Trim.Replace("'", "''")
-                sampleToSteam.PatientName = dictData("PatientName").Trim
-                sampleToSteam.PatientID = dictData("PatientID").Trim
-                genFun.ConvertToDate(dictData("Sampledate").Trim, sampleToSteam.Sampledate, "dd/MM/yyyy hh:mm:ss tt")
-                sampleToSteam.SampleName = dictData("SampleName").Trim
-                sampleToSteam.AppName = "Lab Result " + AssemblyInfo.GetVersionNumber() + " SCI"
-                sampleToSteam.SampCollRequired = dictData("SampCollRequired").Trim
+                Dim sampleDelete As New SampleCollectionDto
+                sampleDelete.BillSlno = dictData("BillSlno").Trim
+                sampleDelete.MainPdCode = dictData("MainPdCode").Trim
+                sampleDelete.SubPdCode = dictData("SubPdCode").Trim
+                sampleDelete.UserCode = HttpContext.Current.Session("UserCode").ToString().Trim()
+                sampleDelete.MultiHospitalCode = HttpContext.Current.Session("HoCode").ToString().Trim()
+                sampleDelete.BillCnt = dictData("BillCnt").Trim
+                sampleDelete.SampleNo = dictData("SampleNo").Trim
+                sampleDelete.UserName = HttpContext.Current.Session("UserName").ToString().Trim()
+                sampleDelete.UserDomainName = Environment.UserDomainName
+                sampleDelete.MachineName = genFun.GetClientIPAddress()
+                sampleDelete.Remarks = dictData("Remarks").Trim.Replace("'", "''")
+                sampleDelete.PatientName = dictData("PatientName").Trim
+                sampleDelete.PatientID = dictData("PatientID").Trim
+                genFun.ConvertToDate(dictData("Sampledate").Trim, sampleDelete.Sampledate, "dd/MM/yyyy hh:mm:ss tt")
+                sampleDelete.SampleName = dictData("SampleName").Trim
+                sampleDelete.AppName = "Lab Result " + AssemblyInfo.GetVersionNumber() + " SCI"
+                sampleDelete.SampCollRequired = dictData("SampCollRequired").Trim
 
-                sampleList.Add(sampleToSteam)
+                sampleList.Add(sampleDelete)
 
             Next
             Dim flg As Boolean
-            flg = sampleToSteamProcess.DeleteSampleNumber(sampleList)
+            flg = sampleDeleteProcess.DeleteSampleNumber(sampleList)
             If flg Then
                 Return "Success"
             Else
@@ -1547,7 +1547,7 @@ Partial Class LabResult_SampleCollectionInterface
                             Dim patGender As String = ""
                             Dim patAge As String = ""
                             Dim billType As String = ""
-                            Dim serno As String = ""
+                            Dim patType As String = ""
                             If Not IsDBNull(dtGrouping.Rows(i1)("PTC_SEX")) Then
                                 Select Case dtGrouping.Rows(i1)("PTC_SEX")
                                     Case "M"
@@ -1593,9 +1593,9 @@ Partial Class LabResult_SampleCollectionInterface
                                 End If
                             End If
                             If dtGrouping.Rows(i1)("BMC_IPOP") = "I" Then
-                                serno = "IP"
+                                patType = "IP"
                             Else
-                                serno = "OP"
+                                patType = "OP"
                             End If
                             Dim objQueue_Collection_dto As New SampleCollectionPrintDto
                             Dim ActSampChar As String = ""
@@ -1613,7 +1613,7 @@ Partial Class LabResult_SampleCollectionInterface
                             objQueue_Collection_dto.SampleNo = dtGrouping.Rows(i1)("SMC_SLNO").ToString().Trim()
                             objQueue_Collection_dto.Bilno = dtGrouping.Rows(i1)("BM_NO").ToString()
                             objQueue_Collection_dto.UserCode = HttpContext.Current.Session("UserCode").ToString.Trim
-                            objQueue_Collection_dto.PType = serno
+                            objQueue_Collection_dto.PType = patType
                             objQueue_Collection_dto.SampleChar = dtGrouping.Rows(i1)("PGC_ALIAS").ToString + ActSampChar
                             genFun.ConvertToDate(genFun.GetDateString(CDate(dtGrouping.Rows(i1)("SMC_DATE").ToString()), "dd/MM/yyyy hh:mm tt"), objQueue_Collection_dto.SampleDate, "dd/MM/yyyy hh:mm tt")
                             objQueue_Collection_dto.ServiceNo = serviceno
